@@ -1,6 +1,6 @@
 Imports System.IO
 Imports System.Math
-Module math
+Module math_functions
     Public Function AltitudeX(ByVal datadirX As String, ByVal latitude As Single, ByVal longitude As Single, Optional ByVal checkOnline As Boolean = True) As Int16
         Dim i, j, k As Int16
         Dim hrow(4320) As Int16
