@@ -295,13 +295,13 @@ Namespace Global.mn7_general : Public Module Radiation
             If wvt >= 0 And wvt < 20 Then
                 wv = wvt
             Else  'computation of precipitable water
-                wv = Watervapour(datadir, mon, latitude, longitude, altitude) / 100 'precipitable water content (for a smaller value in cm => m)
+                wv = Watervapour(datadir, mon - 1, latitude, longitude, altitude) / 100 'precipitable water content (for a smaller value in cm => m)
             End If
             'aerosol optical depth
             If aott >= 0 And aott < 2 Then
                 aot = aott
             Else  'computation of aerosol optical thickness (aot)
-                aot = aot550(datadir, mon, latitude, longitude, altitude)
+                aot = aot550(datadir, mon - 1, latitude, longitude, altitude)
             End If 'cloud-clear sky separation from magnitude of transmittance
             a1 = aot * 0.7308765776862731 'transition from aot550 (more natural) to aot78 (the older notation parameter) => as needed at Angstroem exponents of 1.3 for turbidity
             Dim kos As Single
