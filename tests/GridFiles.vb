@@ -2,7 +2,8 @@ Imports System.IO
 
 ''' <summary>
 ''' Writes single cells of the .rdm grids (fixed-length records numbered from 1) into a temporary
-''' folder; the rest of a record reads as zeros.
+''' folder; the rest of a record reads as zeros. FileGet leaves its buffer as it was for a record
+''' past the end of the file, so a test of an annual mean writes the last month too.
 ''' </summary>
 Public Module GridFiles
 
