@@ -105,8 +105,8 @@ Public Module horizont
             FileOpen(hornr, horiname, OpenMode.Input, OpenAccess.Read)
             Do While Not EOF(hornr)
 
-                Input(hornr, Aziin)
-                Input(hornr, Hor_in)
+                Dim pair() As String = LineInput(hornr).Split({" "c, ControlChars.Tab, ","c}, StringSplitOptions.RemoveEmptyEntries)
+                Aziin = Val(pair(0)) : Hor_in = Val(pair(1))
 
                 ' Heights must be 0..90 and azimuths -180..180 degrees. Any other pair leaves
                 ' through Err_Handler, which clears the horizon without raising an error. Lines
@@ -503,7 +503,7 @@ Err_Handler:
             Dim nx1 As Short = CShort(Fix(3601 * System.Math.Cos((latitude1px + 1) / 57.296)))
 
 
-            Dim nl1(nx1) As Short
+            Dim nl1(nx1 - 1) As Short
             'read
             If Not System.IO.File.Exists(datadir & filename1 & ".rdm") Then
                 'No file with height azimuth data
