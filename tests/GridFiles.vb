@@ -1,5 +1,3 @@
-Imports System.IO
-
 ''' <summary>
 ''' Writes single cells of the .rdm grids (fixed-length records numbered from 1) into a temporary
 ''' folder; the rest of a record reads as zeros. FileGet leaves its buffer as it was for a record

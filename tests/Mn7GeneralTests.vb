@@ -1,6 +1,3 @@
-Imports Xunit
-Imports mn7_general
-
 'the libraries keep module-level state, so no test runs beside another
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 

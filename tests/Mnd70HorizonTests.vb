@@ -1,6 +1,3 @@
-Imports Xunit
-Imports mnd_70
-
 Public Class Mnd70HorizonTests
 
     Const Deg As Double = Math.PI / 180

@@ -1,6 +1,3 @@
-Imports Xunit
-Imports mnd_70
-
 Public Class Mnd70TurbidityTests
 
     Const Lat As Single = 47.5, Lon As Single = 8.5
