@@ -9,6 +9,10 @@ Public Module SharedState
     Public datadir As String = ""
     Public outputdir As String = ""
 
+    'addresses of the online terrain services (altitude and key check; horizon)
+    Public data_service_url As String = "https://data.example/api_v1"
+    Public horizon_service_url As String = "https://horizon-service.example/api_v1"
+
     'site: degrees north, degrees east, m above sea level
     Public latitude, longitude, altitude As Single
 

@@ -595,7 +595,7 @@ Public Module Turbidity
         Dim online_altitude_element As String
         Dim online_altitude_value As String
 
-        online_altitude_element = "https://data.example/api_v1?key=YOUR_API_KEY&source=turbidity&service=meteonorm&action=legacyhorizon&lat=" & lat_s & "&lon=" & lon_s
+        online_altitude_element = data_service_url & "?key=YOUR_API_KEY&source=turbidity&service=meteonorm&action=legacyhorizon&lat=" & lat_s & "&lon=" & lon_s
         Dim coverage_value As String
         ' -999 is returned on any failure, on an empty value, or when coverage is "no".
         get_xml_online_altitude = -999
@@ -646,7 +646,7 @@ Public Module Turbidity
         s_status = ""
 
         Dim online_altitude_element As String
-        online_altitude_element = "https://data.example/api_v1?key=" & keyX & "&service=meteonorm&action=altitude&lat=" & lat_s & "&lon=" & lon_s & "&format=xml"
+        online_altitude_element = data_service_url & "?key=" & keyX & "&service=meteonorm&action=altitude&lat=" & lat_s & "&lon=" & lon_s & "&format=xml"
         ' The String result is "-999" when no non-empty status is found.
         active_key = -999
 

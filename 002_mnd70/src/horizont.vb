@@ -935,7 +935,7 @@ Err_Handler:
 
         ' The service is asked only when no local tile exists.
         Dim koordinaten As String = KoTrm(latitude, 3) & "," & KoTrm(longitude, 3)
-        Dim url As String = "https://horizon-service.example/api_v1?key=YOUR_API_KEY&source=turbidity&service=meteonorm&action=legacyhorizon&lat=" & KoTrm(latitude, 3) & "&lon=" & KoTrm(longitude, 3)
+        Dim url As String = horizon_service_url & "?key=YOUR_API_KEY&source=turbidity&service=meteonorm&action=legacyhorizon&lat=" & KoTrm(latitude, 3) & "&lon=" & KoTrm(longitude, 3)
 
         coverage_yn = "no"
 
