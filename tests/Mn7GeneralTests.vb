@@ -41,6 +41,7 @@ Public Class Mn7GeneralTests
         Assert.Equal(0, SunPosition.set_rriso(0))
         Assert.Equal(0.5F, SunPosition.set_rriso(90))
         Assert.Equal(59, SunPosition.tnx(2))
+        Assert.Equal(334, SunPosition.tnx(11))
         Assert.Equal(0, SunPosition.tnx(12))
     End Sub
 

@@ -10,6 +10,7 @@ Public Class Mnd70HorizonTests
         SharedState.datadir = dir : SharedState.outputdir = dir
         SharedState.flazi = 0 : SharedState.sinflneig = 0 : SharedState.cosflneig = 1
         SharedState.SHFGT5 = False : SharedState.SHF = False
+        Array.Clear(SharedState.sy)
     End Sub
 
     Private Function HorFile(lines As String, Optional lineEnd As String = vbLf) As String
@@ -82,6 +83,10 @@ Public Class Mnd70HorizonTests
         Assert.Equal(2, SharedState.AnzSAu(June21))
         Assert.True(SharedState.SAU(0, June21) > rise + 0.5)
         Assert.True(SharedState.SAU(1, June21) < down - 0.5)
+        'in a leap year the table runs to 31 December, day 365
+        Array.Fill(SharedState.sy, 1S)
+        Load("-180 0;0 0;180 0")
+        Assert.Equal(2, SharedState.AnzSAu(365))
     End Sub
 
     <Fact>

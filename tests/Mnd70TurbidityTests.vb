@@ -160,8 +160,9 @@ Public Class Mnd70TurbidityTests
             Dim ex = Assert.Throws(Of Exception)(lookup)
             Assert.Contains(absent, ex.Message)
         Next
+        SharedState.tli(12) = 0 'as left by an earlier lookup
         Assert.Equal(3.0F, Turbidity.TLxx_lr(absent, 12, Lat, Lon, 0))
-        Assert.Equal(3.0F, SharedState.tli(11))
+        Assert.Equal(3.0F, SharedState.tli(12))
         'the half-degree lookups read their terrain first, outside their fallback
         Assert.Throws(Of Exception)(Function() Turbidity.aot_scs(absent, 0, Lat, Lon, 0))
         'with the terrain present, a data file that cannot be opened gives the defaults

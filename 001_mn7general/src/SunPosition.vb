@@ -120,7 +120,7 @@ Public Module SunPosition
             Case 10
                 Return 304
             Case 11
-                Return 335
+                Return 334
             Case Else
                 Return 0
         End Select

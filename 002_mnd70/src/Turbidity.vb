@@ -296,7 +296,7 @@ Public Module Turbidity
             FileClose(i)
             If month = 12 Then
                 'fill with default value
-                For r = 0 To 11
+                For r = 0 To 12
                     tli(r) = 3
                 Next r
             End If
