@@ -98,7 +98,7 @@ Public Class Mn7GeneralTests
     Private Shared Sub WriteGrids(dir As String, month As Integer, wv As Short, aot As Single, Optional topo As Short = 0)
         GridFiles.PutShort(dir & "topo_100s5.rdm", 720, 138, 188, topo)
         GridFiles.PutShort(dir & "wvdata.rdm", 720, 138 + month * 180, 188, wv)
-        GridFiles.PutShort(dir & "topo_100.rdm", 720, 43, 7, topo)
+        GridFiles.PutShort(dir & "topo_100.rdm", 720, 43, 8, topo)
         GridFiles.PutSingle(dir & "aotdata7.rdm", 1440, 138 + month * 180, 188, aot)
     End Sub
 

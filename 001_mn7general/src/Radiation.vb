@@ -57,7 +57,7 @@ Namespace Global.mn7_general : Public Module Radiation
     End Function
 
 
-    Public Function Diffuse_brl(ByVal G3a As Single, ByVal G3b As Single, ByVal G3c As Single, ByVal Z3a As Single, ByVal Z3b As Single, ByVal Z3c As Single, ByVal INull As Single, ByVal dofy As Short, ByVal time As Short, ByVal timestep As Single, ByVal clearness_day As Single, ByVal timezone As Single, ByVal longitude As Single) As Single
+    Public Function Diffuse_brl(ByVal G3a As Single, ByVal G3b As Single, ByVal G3c As Single, ByVal Z3a As Single, ByVal Z3b As Single, ByVal Z3c As Single, ByVal INull As Single, ByVal dofy As Short, ByVal time As Single, ByVal timestep As Single, ByVal clearness_day As Single, ByVal timezone As Single, ByVal longitude As Single) As Single
         Dim amr As Single
         ' Apparent solar time in hours; 12/pi * longitude/57.29578 equals longitude in degrees /
         ' 15, so 15 deg east adds one hour, and timestep/2 moves to the middle of the step.

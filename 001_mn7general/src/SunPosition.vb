@@ -177,7 +177,7 @@ Public Module SunPosition
         Try
             ' 720-byte records hold 360 Shorts, one per degree of longitude.
             FileOpen(icnt, datadir + "topo_100.rdm", OpenMode.Random, OpenAccess.Read, , 720)
-            lll_t2 = Int(Lon)                'find read adress
+            lll_t2 = Int(Lon) + 1                'find read adress
             ' Row 1 is 90° N. The column counts east from 0 and is wrapped into 1..360.
             jy = Int(90 - Lat) + 1
             If (lll_t2 < 1) Then
