@@ -69,7 +69,8 @@ Public Class Mnd70HorizonTests
     <Fact>
     Public Sub HoriChoose_LineOutOfRangeClearsTheHorizonWithoutRaising()
         Load("-180 10;-90 20;0 95;180 10")
-        Assert.Null(SharedState.AzHor)
+        Assert.Equal(0, SharedState.HorPt)
+        Assert.Equal(0, horizont.Hor_To_Azi(-Math.PI / 2))
         Assert.False(SharedState.SHFGT5)
     End Sub
 
@@ -110,41 +111,55 @@ Public Class Mnd70HorizonTests
     End Sub
 
     <Fact>
-    Public Sub SunShine_DayWithoutCrossingsGivesNothing()
+    Public Sub SunShine_DayWithoutCrossingsGivesNothingAndThePolarDayAllHours()
         Load("-180 60;0 60;180 60")
         Assert.Equal(0, SharedState.AnzSAu(Dec21))
         Assert.Equal(0, horizont.CrossHori(12, Dec21))
         Assert.Equal(0, horizont.SunShine(12, Dec21))
         Assert.Equal(0, horizont.SunShine_min(12, Dec21))
         Assert.Equal(0, horizont.SunAbove(12, Dec21))
+        'at 78 N the sun stays up all of 21 June: a rise in the first minute, a set at 24
+        SharedState.latitude = 78
+        Load("-180 0;0 0;180 0")
+        Assert.Equal(2, SharedState.AnzSAu(June21))
+        Assert.Equal(1, horizont.SunShine(12, June21))
+        Assert.Equal(1, horizont.SunShine(23.5, June21))
+        Assert.Equal(-1, horizont.SunAbove(12, June21))
+        Assert.Equal(1, horizont.SunShine_min(23.9, June21))
     End Sub
 
     'tile of the site 46.5 N, 7.5 E: dtm3_45_07.rdm, rows of Fix(3601 cos 46°) = 2501 Int16 values,
-    'the site in row 1800 (record 1801), column 416; one cell is 92.6 m
-    Private Function TileSite(ridgeHeight As Short) As String
-        SharedState.latitude = 46.5
-        Dim tile As String = dir & "dtm3_45_07.rdm"
-        GridFiles.PutShort(tile, 5002, 1801, 416, 0)
+    'the site in row 1800 (record 1801), column 416; one cell is 92.6 m. At 61.5 N: dtm3_61_07.rdm,
+    'rows of Fix(3601 cos 62°) = 1690 values, the site in row 600, column 281, nearer than 300 cells
+    'to the western edge
+    Private Function TileSite(ridgeHeight As Short, Optional lat As Single = 46.5F) As String
+        SharedState.latitude = lat
+        Dim north As Boolean = lat > 60
+        Dim tile As String = dir & If(north, "dtm3_61_07.rdm", "dtm3_45_07.rdm")
+        Dim recordLength As Integer = If(north, 3380, 5002), siteRow As Integer = If(north, 600, 1800), siteColumn As Integer = If(north, 281, 416)
+        GridFiles.PutShort(tile, recordLength, siteRow + 1, siteColumn, 0)
         If ridgeHeight > 0 Then
-            For row As Integer = 1500 To 2099
-                For column As Integer = 465 To 467
-                    GridFiles.PutShort(tile, 5002, row + 1, column, ridgeHeight)
+            For row As Integer = siteRow - 300 To siteRow + 299
+                For column As Integer = siteColumn + 49 To siteColumn + 51
+                    GridFiles.PutShort(tile, recordLength, row + 1, column, ridgeHeight)
                 Next
             Next
         End If
-        Return dir & "dtmh_46.500_7.500.hor"
+        Return dir & "dtmh_" & Format(lat, "0.000") & "_7.500.hor"
     End Function
 
     <Fact>
     Public Sub CalcHorizonline_RidgeInTheEastOfTheTile()
-        Dim written As String = TileSite(500)
-        horizont.calc_horizonline()
-        Assert.True(IO.File.Exists(written))
-        Assert.True(SharedState.HorPt > 0)
-        'the ridge is three cells wide, its near side 49 cells east of the site
-        Assert.Equal(Math.Atan(500 / (49 * 92.6)) / Deg, horizont.Hor_To_Azi(-Math.PI / 2) / Deg, 0.5)
-        Assert.Equal(0, horizont.Hor_To_Azi(Math.PI / 2))
-        Assert.Equal(0, horizont.Hor_To_Azi(0))
+        For Each lat As Single In {46.5F, 61.5F}
+            Dim written As String = TileSite(500, lat)
+            horizont.calc_horizonline()
+            Assert.True(IO.File.Exists(written))
+            Assert.True(SharedState.HorPt > 0)
+            'the ridge is three cells wide, its near side 49 cells east of the site
+            Assert.Equal(Math.Atan(500 / (49 * 92.6)) / Deg, horizont.Hor_To_Azi(-Math.PI / 2) / Deg, 0.5)
+            Assert.Equal(0, horizont.Hor_To_Azi(Math.PI / 2))
+            Assert.Equal(0, horizont.Hor_To_Azi(0))
+        Next
     End Sub
 
     <Fact>

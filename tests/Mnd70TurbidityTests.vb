@@ -60,12 +60,14 @@ Public Class Mnd70TurbidityTests
 
     <Fact>
     Public Sub WvScs_ScalesByTheHalfDegreeTerrainAndBoundsTheResult()
-        PutHalfDegree("aotdata72.rdm", 0, 2, 400)
-        PutHalfDegree("aotdata72.rdm", 1, 0.5F, 400)
-        PutHalfDegree("aotdata72.rdm", 2, 30, 400)
-        PutHalfDegree("aotdata72.rdm", 11, 0, 400)
+        PutHalfDegree("wvdata72.rdm", 0, 2, 400)
+        PutHalfDegree("wvdata72.rdm", 1, 0.5F, 400)
+        PutHalfDegree("wvdata72.rdm", 2, 30, 400)
+        PutHalfDegree("wvdata72.rdm", 11, 0, 400)
         Assert.Equal(2.21F, Turbidity.wv_scs(dir, 0, Lat, Lon, 0))
-        Assert.Equal(0.001F, Turbidity.wv_scs(dir, 1, Lat, Lon, 0))
+        'a dry site keeps its value; only nothing at all is raised to 0.001
+        Assert.Equal(0.553F, Turbidity.wv_scs(dir, 1, Lat, Lon, 0))
+        Assert.Equal(0.001F, Turbidity.wv_scs(dir, 11, Lat, Lon, 0))
         Assert.Equal(20.0F, Turbidity.wv_scs(dir, 2, Lat, Lon, 0))
         Turbidity.wv_scs(dir, 12, Lat, Lon, 400)
         Assert.Equal(2.0F, SharedState.wvdbi(0))
@@ -99,10 +101,10 @@ Public Class Mnd70TurbidityTests
     End Sub
 
     <Fact>
-    Public Sub BeX_FollowsTurbidityAndWaterAndStaysWithin0005And1()
+    Public Sub BeX_FollowsTurbidityAndWaterAndStaysWithin0005And1OrFlagsInvalidInput()
         Assert.Equal((3 - 2.1435) / 15.814, Turbidity.BeX(3, 1), 4)
         Assert.Equal(1.0F, Turbidity.BeX(40, 1))
-        Assert.Equal(0.005F, Turbidity.BeX(0, 1))
+        Assert.Equal(-999.0F, Turbidity.BeX(0, 1))
         SharedState.altitude = 2000
         Assert.True(Turbidity.BeX(3, 1) < (3 - 2.1435) / 15.814)
     End Sub
@@ -113,7 +115,7 @@ Public Class Mnd70TurbidityTests
 
     <Fact>
     Public Sub Aotxx_ScalesByAltitudeFloorsAndFillsZeroCellsFromNeighbours()
-        GridFiles.PutShort(dir & "topo_100.rdm", 720, 43, 7, 1000)
+        GridFiles.PutShort(dir & "topo_100.rdm", 720, 43, 8, 1000)
         PutAot(0, Col, 0, 0.2)
         Assert.Equal(0.29F, Turbidity.aotxx(dir, 0, Lat, Lon))
         SharedState.altitude = 3000
@@ -167,7 +169,7 @@ Public Class Mnd70TurbidityTests
         Assert.Throws(Of Exception)(Function() Turbidity.aot_scs(absent, 0, Lat, Lon, 0))
         'with the terrain present, a data file that cannot be opened gives the defaults
         GridFiles.PutShort(dir & "topo_30.rdm", 1440, 276, HalfCol, 0)
-        For Each name In {"aotdata72.rdm", "tldata72.rdm"}
+        For Each name In {"wvdata72.rdm", "aotdata72.rdm", "tldata72.rdm"}
             IO.Directory.CreateDirectory(dir & name)
         Next
         Assert.Equal(1.0F, Turbidity.wv_scs(dir, 12, Lat, Lon, 0))

@@ -139,7 +139,7 @@ Public Module Turbidity
         Try
             ' Each 2880-byte record is 720 Single values, one half-degree row, and 12 monthly
             ' blocks of 360 rows follow each other.
-            FileOpen(i, datadirX & "aotdata72.rdm", OpenMode.Random, OpenAccess.Read, OpenShare.Shared, (2 * 360 * 2 * 2))
+            FileOpen(i, datadirX & "wvdata72.rdm", OpenMode.Random, OpenAccess.Read, OpenShare.Shared, (2 * 360 * 2 * 2))
             ' Lon -180 gives column 1 and lon 0 gives 361; lon 180 gives 721, which wraps to 1.
             k = Int((lon + 180) * 2) + 1
             ' Rows start in the north: lat 90 gives row 1 and lat 0 gives 181. Anything south of
@@ -165,8 +165,8 @@ Public Module Turbidity
 
             End If
 
-            ' A result under 1.0 becomes 0.001, not the 1.0 used on failure.
-            If wv_scs < 1.0 Then wv_scs = 0.001 'exception handler value is 1.0
+            ' A result under 0.001 becomes 0.001, not the 1.0 used on failure.
+            If wv_scs < 0.001 Then wv_scs = 0.001 'exception handler value is 1.0
             If wv_scs > 20.0 Then wv_scs = 20.0 'upper limit normal scs forms of wv
             FileClose(i)
         Catch
@@ -209,9 +209,8 @@ Public Module Turbidity
         Else
             BeX = -999
         End If
-        ' Non-positive tl or W set the -999 flag, but this floor turns it into 0.005, so such
-        ' inputs return 0.005 and never -999.
-        If BeX < 0.005 Then BeX = 0.005
+        ' Non-positive tl or W keep the -999 flag; other results are held within 0.005 and 1.
+        If BeX < 0.005 And BeX <> -999 Then BeX = 0.005
         If BeX > 1 Then BeX = 1
     End Function
 
@@ -415,9 +414,8 @@ Public Module Turbidity
         Try
             FileOpen(j, datadir & "topo_100.rdm", OpenMode.Random, OpenAccess.Read, OpenShare.Shared, 180 * 2 * 2)
 
-            ' There is no +1 here. Lon 10.5 gives column 10, and lon 0 to just under 1 gives 0,
-            ' which wraps to column 360.
-            l = Int(Lon)
+            ' Columns start at longitude 0, as in TLxx_lr: lon 10.5 gives column 11.
+            l = Int(Lon) + 1
             m = Int(90 - Lat) + 1
             If l < 1 Then l = l + 360 'just in case lon = 180 this will put it in range
             If l > 360 Then l = l - 360 'just in case lon = 180 this will put it in range
@@ -599,9 +597,10 @@ Public Module Turbidity
         Dim coverage_value As String
         ' -999 is returned on any failure, on an empty value, or when coverage is "no".
         get_xml_online_altitude = -999
+        Dim reader As System.Xml.XmlTextReader = Nothing
 
         Try
-            Dim reader As New System.Xml.XmlTextReader(online_altitude_element)
+            reader = New System.Xml.XmlTextReader(online_altitude_element)
             reader.DtdProcessing = Xml.DtdProcessing.Ignore
             reader.WhitespaceHandling = Xml.WhitespaceHandling.Significant
             While reader.Read()
@@ -625,11 +624,11 @@ Public Module Turbidity
                     Exit While
                 End If
             End While
-            reader.Close()
 
         Catch
             get_xml_online_altitude = -999
         Finally
+            If reader IsNot Nothing Then reader.Close()
 
         End Try
 
@@ -649,9 +648,10 @@ Public Module Turbidity
         online_altitude_element = data_service_url & "?key=" & keyX & "&service=meteonorm&action=altitude&lat=" & lat_s & "&lon=" & lon_s & "&format=xml"
         ' The String result is "-999" when no non-empty status is found.
         active_key = -999
+        Dim reader As System.Xml.XmlTextReader = Nothing
 
         Try
-            Dim reader As New System.Xml.XmlTextReader(online_altitude_element)
+            reader = New System.Xml.XmlTextReader(online_altitude_element)
             reader.DtdProcessing = Xml.DtdProcessing.Ignore
             reader.WhitespaceHandling = Xml.WhitespaceHandling.Significant
             ' Reading stops once a non-empty status element has been read.
@@ -668,7 +668,6 @@ Public Module Turbidity
 
 
             End While
-            reader.Close()
 
         Catch ex As Exception
             ' A failure whose message contains 403 returns "error", and any other failure returns
@@ -681,6 +680,7 @@ Public Module Turbidity
 
 
         Finally
+            If reader IsNot Nothing Then reader.Close()
 
         End Try
 

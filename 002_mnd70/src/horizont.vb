@@ -254,14 +254,15 @@ Public Module horizont
             SHFGT5 = False
             shfgt15 = False
             HorPt = 0
-            Erase AzHor, HHor
+            ReDim AzHor(360), HHor(360)
         End If
         Exit Sub
 Err_Handler:
         FileClose(hornr)
         SHFGT5 = False
         shfgt15 = False
-        Erase AzHor, HHor
+        HorPt = 0
+        ReDim AzHor(360), HHor(360)
 
     End Sub
 
@@ -338,8 +339,9 @@ Err_Handler:
     ''' <summary>
     ''' Samples every minute at its midpoint, t = h + (m + 0.5)/60. Each change of visibility (sun
     ''' above 0 and above the horizon line) stores t in SAU(n, day), and AnzSAu holds the count per
-    ''' day. The first minute only sets the state. SunAbove and SunShine_min rely on the entries
-    ''' alternating rise and set, starting with a rise. SAU holds at most 31 changes per day.
+    ''' day. A sun already up in the first minute counts as a rise there, and one still up in the
+    ''' last minute as a set at 24. SunAbove and SunShine_min rely on the entries alternating rise
+    ''' and set, starting with a rise. SAU holds at most 31 changes per day.
     ''' </summary>
     Public Function tasasu_num()
 
@@ -375,7 +377,7 @@ Err_Handler:
 
                 dofy = dofm + tnr(mo + 1, sy(mo + 1))
                 Call SetDay(dofy)
-                mii = 0 : i = 0 : hi = 0
+                mii = 0 : i = 0 : hi = 0 : oben = False
 
                 Do
                     mini = 0
@@ -395,7 +397,7 @@ Err_Handler:
                             aufuntag = False
                         End If
 
-                        If i > 0 Then
+                        If i > 0 Or aufuntag Then
                             If aufuntag <> oben Then
                                 SAU(mii, dofy) = t
                                 mii += 1
@@ -407,6 +409,7 @@ Err_Handler:
 
                     hi += 1
                 Loop Until hi > 23
+                If oben Then SAU(mii, dofy) = 24 : mii += 1
                 AnzSAu(dofy) = mii
             Next
         Next
@@ -531,6 +534,9 @@ Err_Handler:
                 If minyn < 0 Then minyn = 0
                 If maxxm >= nx1 Then maxxm = nx1
                 If maxyn >= 3600 Then maxxm = 3600
+                ' The observer's column in the window; below 300 where the window is cut at the
+                ' tile's western edge.
+                Dim posx As Short = Int((lon - longitude1px) * (nx1 / 3)) - minxm
 
                 Dim dtm(maxxm - minxm - 1, maxyn - minyn - 1) As Object
 
@@ -594,7 +600,7 @@ Err_Handler:
                 Next
 
 
-                dtm_1 = dtm(posaussch, posaussch)
+                dtm_1 = dtm(posx, posaussch)
 
                 ' The observer is never placed below the given altitude.
                 If altitude > dtm_1 Then dtm_1 = altitude
@@ -609,11 +615,12 @@ Err_Handler:
 
                     ' Casts a ray every 1° and keeps the steepest elevation angle in degrees, and
                     ' the step k where it occurs. Hmx starts at 0, so the horizon is never
-                    ' negative. Indices past the window use the last row or column.
+                    ' negative. Indices past the window use its edge row or column.
                     For j = 1 To posaussch - 1
-                        xs = System.Math.Round(j * System.Math.Sin(dgrad) + posaussch)
+                        xs = System.Math.Round(j * System.Math.Sin(dgrad) + posx)
                         ys = System.Math.Round(j * System.Math.Cos(dgrad) + posaussch)
-                        ddk = 92.6 * System.Math.Sqrt((xs - 300) ^ 2 + (ys - 300) ^ 2)
+                        ddk = 92.6 * System.Math.Sqrt((xs - posx) ^ 2 + (ys - 300) ^ 2)
+                        If xs < 0 Then xs = 0
                         If xs <= maxxm - minxm - 1 Then
                             If ys <= maxyn - minyn - 1 Then
                                 rmax = System.Math.Atan((dtm(xs, ys) - dtm_1) / ddk) / winkel
@@ -657,7 +664,7 @@ Err_Handler:
 
                 For i = 1 To Ndgrad - 4
                     If HHor1(i) - HHor1(i - 1) > 4 And HHor1(i + 1) - HHor1(i - 1) > 4 And HHor1(i + 1) - HHor1(i + 3) > 4 And HHor1(i + 2) - HHor1(i + 3) > 4 Then
-                        HHor1(i) = CInt(0.5 * (HHor1(i - 1) + HHor1(i + 2)))
+                        HHor1(i) = CInt(0.5 * (HHor1(i - 1) + HHor1(i + 3)))
                         HHor1(i + 1) = HHor1(i)
                         HHor1(i + 2) = HHor1(i)
                         i = i + 2
@@ -666,7 +673,7 @@ Err_Handler:
 
                 For i = 1 To Ndgrad - 4
                     If HHor1(i) - HHor1(i - 1) > 5 And HHor1(i + 1) - HHor1(i - 1) > 5 And HHor1(i + 2) - HHor1(i + 4) > 5 And HHor1(i + 3) - HHor1(i + 4) > 5 Then
-                        HHor1(i) = CInt(0.5 * (HHor1(i - 1) + HHor1(i + 2)))
+                        HHor1(i) = CInt(0.5 * (HHor1(i - 1) + HHor1(i + 4)))
                         HHor1(i + 1) = HHor1(i)
                         HHor1(i + 2) = HHor1(i)
                         HHor1(i + 3) = HHor1(i)
@@ -676,7 +683,7 @@ Err_Handler:
 
                 For i = 1 To Ndgrad - 5
                     If HHor1(i) - HHor1(i - 1) > 6 And HHor1(i + 1) - HHor1(i - 1) > 6 And HHor1(i + 2) - HHor1(i - 1) > 6 And HHor1(i + 2) - HHor1(i + 5) > 6 And HHor1(i + 3) - HHor1(i + 5) > 6 And HHor1(i + 4) - HHor1(i + 5) > 6 Then
-                        HHor1(i) = CInt(0.5 * (HHor1(i - 1) + HHor1(i + 2)))
+                        HHor1(i) = CInt(0.5 * (HHor1(i - 1) + HHor1(i + 5)))
                         HHor1(i + 1) = HHor1(i)
                         HHor1(i + 2) = HHor1(i)
                         HHor1(i + 3) = HHor1(i)
@@ -687,7 +694,7 @@ Err_Handler:
 
                 For i = 1 To Ndgrad - 4
                     If HHor1(i) - HHor1(i - 1) > 5 And HHor1(i + 1) - HHor1(i - 1) > 5 And HHor1(i + 2) - HHor1(i + 4) > 5 And HHor1(i + 3) - HHor1(i + 4) > 5 Then
-                        HHor1(i) = CInt(0.5 * (HHor1(i - 1) + HHor1(i + 2)))
+                        HHor1(i) = CInt(0.5 * (HHor1(i - 1) + HHor1(i + 4)))
                         HHor1(i + 1) = HHor1(i)
                         HHor1(i + 2) = HHor1(i)
                         HHor1(i + 3) = HHor1(i)
@@ -697,7 +704,7 @@ Err_Handler:
 
                 For i = 1 To Ndgrad - 4
                     If HHor1(i) - HHor1(i - 1) > 4 And HHor1(i + 1) - HHor1(i - 1) > 4 And HHor1(i + 1) - HHor1(i + 3) > 4 And HHor1(i + 2) - HHor1(i + 3) > 4 Then
-                        HHor1(i) = CInt(0.5 * (HHor1(i - 1) + HHor1(i + 2)))
+                        HHor1(i) = CInt(0.5 * (HHor1(i - 1) + HHor1(i + 3)))
                         HHor1(i + 1) = HHor1(i)
                         HHor1(i + 2) = HHor1(i)
                         i = i + 2
@@ -944,28 +951,31 @@ Err_Handler:
         reader.WhitespaceHandling = System.Xml.WhitespaceHandling.Significant
         ' A DTD in the response makes Read throw.
         reader.DtdProcessing = System.Xml.DtdProcessing.Prohibit
-        Do While reader.Read()
-            If reader.Name = "coverage" Then coverage_yn = reader.ReadString()
-            If reader.Name = "value_azimuth" Then
-                Dim azimutText As String = reader.ReadString()
-                If i1 < azimut1.Length Then
-                    ' Val yields 0 for text that does not start with a number. At most 361 values
-                    ' of each kind are kept, and azimuths are assumed to pair one-to-one with
-                    ' elevations.
-                    azimut1(i1) = CInt(Val(azimutText))
-                    i1 += 1
+        Try
+            Do While reader.Read()
+                If reader.Name = "coverage" Then coverage_yn = reader.ReadString()
+                If reader.Name = "value_azimuth" Then
+                    Dim azimutText As String = reader.ReadString()
+                    If i1 < azimut1.Length Then
+                        ' Val yields 0 for text that does not start with a number. At most 361 values
+                        ' of each kind are kept, and azimuths are assumed to pair one-to-one with
+                        ' elevations.
+                        azimut1(i1) = CInt(Val(azimutText))
+                        i1 += 1
+                    End If
                 End If
-            End If
-            If reader.Name = "value_elevation" Then
-                Dim elevationText As String = reader.ReadString()
-                If i < altitude1.Length Then
-                    altitude1(i) = CInt(Val(elevationText))
-                    i += 1
+                If reader.Name = "value_elevation" Then
+                    Dim elevationText As String = reader.ReadString()
+                    If i < altitude1.Length Then
+                        altitude1(i) = CInt(Val(elevationText))
+                        i += 1
+                    End If
                 End If
-            End If
-        Loop
+            Loop
+        Finally
+            reader.Close()
+        End Try
         j = i
-        reader.Close()
 
         'save heigth and azimut
         If j > 3 And coverage_yn = "yes" Then

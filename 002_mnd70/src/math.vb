@@ -195,7 +195,7 @@ Module math_functions
     ''' </summary>
     Public Function InOutCH(ByVal X, ByVal Y, ByVal datadirX) As Integer
         Dim i, j, k, l As Int16
-        Dim rowdata(72) As Int16
+        Dim rowdata(71) As Int16
         InOutCH = -1
         ' The grid covers 480-840 km east and 75-300 km north in 5 km cells, making 72 columns and
         ' 45 rows counted from the north.
@@ -208,12 +208,14 @@ Module math_functions
                 k = FreeFile()
                 Try
                     FileOpen(k, datadirX & "SRegRast.rdm", OpenMode.Random, OpenAccess.Read, OpenShare.Shared, 144)
-                    FileGet(k, rowdata, i)
+                    FileGet(k, rowdata, i + 1)
                     l = rowdata(j)
                     If l = 0 Then InOutCH = 0
                     FileClose(k)
                 Catch ex As Exception
+                    Dim msg As String = ex.Message
                     FileClose(k)
+                    Throw New Exception(msg)
                 End Try
             Else
                 InOutCH = 0
@@ -718,7 +720,7 @@ Module math_functions
                 Case 5
                     UniGXInv = Format(UnitkWhInv(X, m, dpm), "0")
                 Case 6
-                    UniGXInv = Format(1000 * UnitkWhInv(X, m, dpm), "0")
+                    UniGXInv = Format(UnitkWhInv(X, m, dpm) / 1000, "0")
                 Case 7
                     UniGXInv = Format(UnitkWhd_inv(X), "0.00")
                 Case Else
@@ -959,6 +961,7 @@ Module math_functions
 
         ffei(12) = 0
         ffni(12) = 0
+        FFAS(12) = 0 : FFAW(12) = 0 : FFAN(12) = 0 : FFAE(12) = 0
         For m As Int16 = 0 To 11
             dpm = DaysPerMonth(m)
             a = 0
