@@ -1,7 +1,4 @@
-Imports mn7_general
-Imports Microsoft.VisualBasic
-
-Namespace Global.mn7_general : Public Module Radiation
+Public Module Radiation
     Public Function Gk_Hay_nohor(ByVal Gh As Single, ByVal beam As Single, ByVal dofy As Short, ByVal rhox As Single, ByVal hsx As Single, ByVal azsx As Single, ByVal fl_inclination As Single, ByVal fl_azimuth As Single) As Single
         ' Night or no measured light gives zero on the tilted plane; hsx is the solar elevation in
         ' radians, while the surface angles arrive in degrees.
@@ -39,11 +36,11 @@ Namespace Global.mn7_general : Public Module Radiation
         ' The isotropic part uses the sky view factor cos^2(tilt/2); a vertical wall gives
         ' cos^2(45 deg) = 0.5.
         f = (1.0# - tau) * (Math.Cos(fl_inclination / 57.29578F / 2)) ^ 2   ' (24b); also Muneer
-        Dim kt As Single
-        kt = Math.Acos(cosinc) * 57.29578F
-        ' kt < 90 holds exactly when cosinc > 0, so the circumsolar term is added only when the
-        ' sun faces the surface.
-        If kt < 90 Then
+        Dim incidence As Single
+        incidence = Math.Acos(cosinc) * 57.29578F
+        ' incidence < 90 holds exactly when cosinc > 0, so the circumsolar term is added only when
+        ' the sun faces the surface.
+        If incidence < 90 Then
             f = tau * cosinc / ligsinh + f   ' (24a); also Muneer
         End If
         Dim tausd As Single
@@ -162,13 +159,12 @@ Namespace Global.mn7_general : Public Module Radiation
         If clear_mod < 0 Then clear_mod = 0
         '--- 2 E-PM-09-071 ----------------
         'solar position
-        Dim sin_alt As Single
-        ' Despite its name, sin_alt holds the elevation angle; Math.Sin is applied to it below.
-        sin_alt = sun_pos(year, dofy, time, timestep, longitude, latitude, timezone).fd(0)
+        Dim elevation As Single
+        elevation = sun_pos(year, dofy, time, timestep, longitude, latitude, timezone).fd(0)
         Dim Azs As Single
         Azs = sun_pos(year, dofy, time, timestep, longitude, latitude, timezone).fd(1)
         Dim Zs As Single 'zenith angle
-        Zs = Math.PI / 2 - sin_alt
+        Zs = Math.PI / 2 - elevation
         Dim Zs1 As Single 'zeniths angle at t-1, t+1
         Zs1 = Math.PI / 2 - sun_pos(year, dofy, time - timestep, timestep, longitude, latitude, timezone).fd(0)
         Dim Zs2 As Single
@@ -187,13 +183,13 @@ Namespace Global.mn7_general : Public Module Radiation
 
         Else
 
-            If sin_alt > 0 Then
+            If elevation > 0 Then
                 ' Horizontal beam divided by sin(elevation) gives beam on a plane normal to the
                 ' sun; e.g. 300 W/m2 at 30 deg elevation gives 600 W/m2.
-                tausb = (Gh - Gd) / Math.Sin(sin_alt)   'beam irradiation in W/m^2
+                tausb = (Gh - Gd) / Math.Sin(elevation)   'beam irradiation in W/m^2
                 Dim rbsamx As Single
                 '--- 4 E-PM-09-071 ----------------
-                rbsamx = Beam_max(Math.Sin(sin_alt), clear_mod, year, mon, dofm1, time, timezone, longitude, latitude, altitude)
+                rbsamx = Beam_max(Math.Sin(elevation), clear_mod, year, mon, dofm1, time, timezone, longitude, latitude, altitude)
                 '--- 4 E-PM-09-071 ----------------
                 If tausb > rbsamx Then tausb = rbsamx
             Else
@@ -206,7 +202,7 @@ Namespace Global.mn7_general : Public Module Radiation
         '--- 6 E-PM-09-071 ----------------
         '--- 7 E-PM-09-071 ----------------
         '--- 8 E-PM-09-071 ----------------
-        calc_rad_inclined = Gk_Hay_nohor(Gh, tausb, dofy, 0.2, sin_alt, Azs, fl_inclination, fl_azimuth) ' rhox = 0.2: mean default value over longer timesteps
+        calc_rad_inclined = Gk_Hay_nohor(Gh, tausb, dofy, 0.2, elevation, Azs, fl_inclination, fl_azimuth) ' rhox = 0.2: mean default value over longer timesteps
 
         '--- 8 E-PM-09-071 ----------------
         '--- 7 E-PM-09-071 ----------------
@@ -372,4 +368,4 @@ Namespace Global.mn7_general : Public Module Radiation
     End Function
 
 
-End Module : End Namespace
+End Module

@@ -29,13 +29,12 @@ Public Module SunPosition
     ''' Returns radians, which sun_pos passes straight to Sin and Cos; the peak is about 0.41.
     ''' </summary>
     Public Function Declination(ByVal dofy As Short, ByVal year As Short, ByVal longitude As Single) As Single
-        Dim fraction, F, phi0, cosd, d As Single
+        Dim fraction, F, phi0, d As Single
         fraction = 0.01720279
         phi0 = 78.8946 + 0.2422 * (year - 1957) - Int((year - 1957) / 4)
         d = -0.5 - longitude / 57.2957 / (2 * Math.PI) - phi0
         F = fraction * (dofy + d)
-        cosd = 0.0064979 + 0.405906 * Math.Sin(F) + 0.0020054 * Math.Sin(2 * F) - 0.002988 * Math.Sin(3 * F) - 0.0132296 * Math.Cos(F) + 0.0063809 * Math.Cos(2 * F) + 0.0003508 * Math.Cos(3 * F)
-        Declination = cosd
+        Declination = 0.0064979 + 0.405906 * Math.Sin(F) + 0.0020054 * Math.Sin(2 * F) - 0.002988 * Math.Sin(3 * F) - 0.0132296 * Math.Cos(F) + 0.0063809 * Math.Cos(2 * F) + 0.0003508 * Math.Cos(3 * F)
     End Function
 
 
@@ -43,23 +42,21 @@ Public Module SunPosition
         'returns component spx.fd(0) = solar altitude, spx.fd(1) = sun direction
         'inputs longitude, latitude in degrees
         'timezone in hours
-        Dim lambdasolar, declinationsolar, sin_alpha As Single
+        Dim alpha, sin_alpha As Single
         sun_pos = New general_classes.spx
         sun_pos.Initialize()
         'compute solar altitude alpha at midpoint of timestep
-        Dim begin_step As Single = -timestep / 2
-        ' Local solar time at mid-step. 3.8197 * lon / 57.2958 equals lon / 15, so 15° east adds
+        ' Local solar time at mid-step. 12/π * lon / 57.2958 equals lon / 15, so 15° east adds
         ' one hour. ET is in hours.
-        Dim time2 As Single = time - timezone + 3.819718634205488 * longitude / 57.295780181884766 + ET(dofy) + timestep / 2
+        Dim time2 As Single = time - timezone + 12 / Math.PI * longitude / 57.29578F + ET(dofy) + timestep / 2
         ' Hour angle in radians, zero at solar noon, 15° per hour.
         Dim phi As Single = (time2 - 12) * (15 / 57.29578F)
         sin_alpha = Math.Sin(latitude / 57.29578F) * Math.Sin(Declination(dofy, year, longitude)) + Math.Cos(latitude / 57.29578F) * Math.Cos(Declination(dofy, year, longitude)) * Math.Cos(phi)
-        lambdasolar = Math.Asin(sin_alpha)
+        alpha = Math.Asin(sin_alpha)
 
-        declinationsolar = lambdasolar
         'if sun is close to horizon, evaluate sun position also at beginning and end of timestep
         If timestep = 1 Then
-            If Math.Abs(lambdasolar) < 0.3 Then
+            If Math.Abs(alpha) < 0.3 Then
                 Dim sin_alpha_begin, sin_alpha_end, phi_begin, phi_end As Single
                 phi_begin = (time2 - 12 - 0.5) * (15 / 57.29578F)
                 sin_alpha_begin = Math.Sin(latitude / 57.29578F) * Math.Sin(Declination(dofy, year, longitude)) + Math.Cos(latitude / 57.29578F) * Math.Cos(Declination(dofy, year, longitude)) * Math.Cos(phi_begin)
@@ -68,10 +65,10 @@ Public Module SunPosition
                 If sin_alpha_begin < 0 And sin_alpha_end > 0 Or sin_alpha_begin > 0 And sin_alpha_end < 0 Then
                     If sin_alpha_end > 0 Then
                         sin_alpha = sin_alpha_end
-                        lambdasolar = Math.Asin(sin_alpha)
+                        alpha = Math.Asin(sin_alpha)
                     Else
                         sin_alpha = sin_alpha_begin
-                        lambdasolar = Math.Asin(sin_alpha)
+                        alpha = Math.Asin(sin_alpha)
                     End If
                 End If
             End If
@@ -79,11 +76,11 @@ Public Module SunPosition
 
         ' Reuses sin_alpha to hold the cosine of the azimuth measured from south, divided by the
         ' cosine of the altitude chosen above.
-        sin_alpha = (Math.Sin(latitude / 57.29578F) * Math.Cos(Declination(dofy, year, longitude)) * Math.Cos(phi) - Math.Cos(latitude / 57.29578F) * Math.Sin(Declination(dofy, year, longitude))) / Math.Cos(lambdasolar)
+        sin_alpha = (Math.Sin(latitude / 57.29578F) * Math.Cos(Declination(dofy, year, longitude)) * Math.Cos(phi) - Math.Cos(latitude / 57.29578F) * Math.Sin(Declination(dofy, year, longitude))) / Math.Cos(alpha)
         ' Rounding can push the ratio just past ±1, where Acos would return NaN.
         If sin_alpha > 1 Then sin_alpha = 1
         If sin_alpha < -1 Then sin_alpha = -1
-        sun_pos.fd(0) = lambdasolar
+        sun_pos.fd(0) = alpha
         ' The hour-angle sign sets the side: negative before solar noon, positive after. The
         ' result is in radians.
         sun_pos.fd(1) = Math.Sign(phi) * Math.Acos(sin_alpha)
@@ -161,13 +158,13 @@ Public Module SunPosition
 
     Public Function aot550(ByVal datadir As String, ByVal month As Short, ByVal Lat As Single, ByVal Lon As Single, ByVal altitude As Single) As Single
         Dim nx, ny As Short
-        Dim tra2 As Single
+        Dim row_mean As Single
         Dim j, icnt As Short
         Dim lll_t2 As Short
         Dim jy As Short
         Dim ht(0 To 359) As Short
         Dim ht1 As Short
-        Dim sanmatrix8(0 To 359) As Single
+        Dim aotarray(0 To 359) As Single
         '
         '   GETS THE AOT FROM SATELLITE DATA match on GPS lat/long
         '
@@ -228,23 +225,23 @@ Public Module SunPosition
             specaot = 0
             If month = 12 Then
                 For j = 0 To 11
-                    FileGet(idcc, sanmatrix8, ny + j * 180)
+                    FileGet(idcc, aotarray, ny + j * 180)
                     '
-                    corrm = Math.Round(sanmatrix8(nx - 1) * scale1, 3)
+                    corrm = Math.Round(aotarray(nx - 1) * scale1, 3)
                     ' A zero cell is replaced by neighbouring cells in its own and adjacent rows.
                     ' Zero cells near the grid edge stay zero and add nothing to the annual sum.
                     If corrm = 0.0 Then
                         If (nx > 2 And nx < 357 And ny > 2 And ny < 177) Then
                             'Average over three values
-                            tra2 = (sanmatrix8(nx - 1 - 1) + sanmatrix8(nx - 1) + sanmatrix8(nx - 1 + 1)) / 3
-                            corr1 = Math.Round(tra2 * scale1, 3)
-                            FileGet(idcc, sanmatrix8, ny + j * 180 - 1)
-                            tra2 = (sanmatrix8(nx - 1 - 1) + sanmatrix8(nx - 1 + 1)) / 2
-                            corr2 = Math.Round(tra2 * scale1, 3)
+                            row_mean = (aotarray(nx - 1 - 1) + aotarray(nx - 1) + aotarray(nx - 1 + 1)) / 3
+                            corr1 = Math.Round(row_mean * scale1, 3)
+                            FileGet(idcc, aotarray, ny + j * 180 - 1)
+                            row_mean = (aotarray(nx - 1 - 1) + aotarray(nx - 1 + 1)) / 2
+                            corr2 = Math.Round(row_mean * scale1, 3)
                             '
-                            FileGet(idcc, sanmatrix8, ny + j * 180 + 1)
-                            tra2 = (sanmatrix8(nx - 1 - 1) + sanmatrix8(nx - 1) + sanmatrix8(nx - 1 + 1)) / 3
-                            corr3 = Math.Round(tra2 * scale1, 3)
+                            FileGet(idcc, aotarray, ny + j * 180 + 1)
+                            row_mean = (aotarray(nx - 1 - 1) + aotarray(nx - 1) + aotarray(nx - 1 + 1)) / 3
+                            corr3 = Math.Round(row_mean * scale1, 3)
                             '
                             corrm = (corr1 + corr2 + corr3) / 3
                             If corrm <= 0.005 Then corrm = 0.005
@@ -256,8 +253,8 @@ Public Module SunPosition
             Else                          'single months
                 ' Month 0 to 11 selects one block of 180 rows; month 12 averages all twelve
                 ' blocks.
-                FileGet(idcc, sanmatrix8, ny + month * 180)
-                corrm = Math.Round(sanmatrix8(nx - 1) * scale1, 3)
+                FileGet(idcc, aotarray, ny + month * 180)
+                corrm = Math.Round(aotarray(nx - 1) * scale1, 3)
                 ' Single months always get the 0.005 floor; in the annual path only filled cells
                 ' do.
                 If corrm < 0.005 Then corrm = 0.005

@@ -1,5 +1,4 @@
-Imports mn7_general
-Namespace Global.mn7_general : Public Class general_classes
+Public Class general_classes
 
     Public Structure spx 'single precision
         <VBFixedArray(2)> Public fd() As Single
@@ -20,4 +19,4 @@ Namespace Global.mn7_general : Public Class general_classes
     End Structure
 
 
-End Class : End Namespace
+End Class
