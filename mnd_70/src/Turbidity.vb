@@ -55,7 +55,7 @@ Public Module Turbidity
     End Function
     Public Function WvX(ByVal month, ByVal Lat, ByVal Lon) As Integer
         Dim Water As Integer
-        Dim i, j, k, l, m, o As Short
+        Dim i, j, k, l As Short
         Dim wvarray(360 - 1) As Int16
         Dim altd As Short = FreeFile()
         Dim topol As Int16
@@ -125,7 +125,6 @@ Public Module Turbidity
         'fact is the scale height exponential term that corrects the grid value to the site altitude
 
         Dim i, j, k, l, m, o As Short
-        Dim r As Short
         Dim fact As Single
         Dim wvarray(720 - 1) As Single
         Dim wv1 As Single
@@ -185,7 +184,7 @@ Public Module Turbidity
 
 
     Public Function BeX(ByVal tl, ByVal W) As Single
-        Dim IA, BA, MR, Beta2, EXP_BA_BETA2 As Object
+        Dim IA, MR, Beta2, EXP_BA_BETA2 As Object
         'constants from Table 3 for BA, BETA 1 and 2 derived from A
         'constants from Table 2 for IA, MR
 
@@ -216,10 +215,10 @@ Public Module Turbidity
 
     'Linke Turbidity from the low resolution file, corrected to the site altitude.
     Public Function TLxx_lr(datadirX As Object, ByVal month As Object, ByVal lat As Object, ByVal lon As Object, ByVal myAltitude As Double) As Single
-        Dim i, j, k, l, m, o, r As Short
+        Dim i, j, l, m, o, r As Short
         Dim fact As Single
         Dim topo As Short
-        Dim turbarray(360 - 1) As Int16
+        Dim topoarray(360 - 1) As Int16
         Dim tlv(360 - 1) As Single
         Dim tlf As Single
         j = FreeFile()
@@ -234,9 +233,9 @@ Public Module Turbidity
             If l < 1 Then l = l + 360 'just in case lon = 180 this will put it in range
             If l > 360 Then l = l - 360 'just in case lon = 180 this will put it in range
             If m > 180 Then m = 180
-            FileGet(j, turbarray, m)
+            FileGet(j, topoarray, m)
             FileClose(j)
-            topo = turbarray(l - 1)
+            topo = topoarray(l - 1)
             If topo < 0 Then topo = 0
         Catch
             FileClose(j)
@@ -309,7 +308,6 @@ Public Module Turbidity
         'values above 8 are damped to half their excess over 8
 
         Dim i, j, k, l, m, o As Short
-        Dim r As Short
         Dim fact As Single
         Dim tlarray(720 - 1) As Single
         Dim tlf As Single
@@ -401,13 +399,13 @@ Public Module Turbidity
 
     Public Function aotxx(datadir As String, month As Short, Lat As Single, Lon As Single) As Single
 
-        Dim j, k, l, m, o, i, r As Short
+        Dim j, l, m, o, i, r As Short
         Dim fact As Single
-        Dim AODarray(360 - 1) As Int16
-        Dim aod_array_breakpoint(360 - 1) As Single
+        Dim topoarray(360 - 1) As Int16
+        Dim aotarray(360 - 1) As Single
         Dim aod_value As Single
         Dim topo As Int16
-        Dim ague1, adis, dchs, ajeh As Single
+        Dim row_mean, corr1, corr2, corr3 As Single
 
         j = FreeFile()
         'read the terrain height of the grid cell to correct the aerosol depth for the site altitude
@@ -420,14 +418,14 @@ Public Module Turbidity
             If l < 1 Then l = l + 360 'just in case lon = 180 this will put it in range
             If l > 360 Then l = l - 360 'just in case lon = 180 this will put it in range
             If m > 180 Then m = 180
-            FileGet(j, AODarray, m)
+            FileGet(j, topoarray, m)
             FileClose(j)
         Catch ex As Exception
             Dim message As String = ex.Message
             FileClose(j)
             Throw New Exception(message)
         End Try
-        topo = AODarray(l - 1)
+        topo = topoarray(l - 1)
         If topo < 0 Then topo = 0
         o = altitude
         ' The scale height is chosen by the module-level altitude: 2700 m below 2000 m, 12000 m
@@ -450,8 +448,8 @@ Public Module Turbidity
             If month = 12 Then
                 aotxx = 0
                 For r = 0 To 11
-                    FileGet(i, aod_array_breakpoint, m + (r * 180))
-                    aoti(r) = Math.Round(aod_array_breakpoint(l - 1) * fact, 3)
+                    FileGet(i, aotarray, m + (r * 180))
+                    aoti(r) = Math.Round(aotarray(l - 1) * fact, 3)
 
                     ' Only cells with l from 3 to 356 and m from 3 to 176 are interpolated. In the
                     ' annual path a zero at the grid edge stays zero, while the single-month path
@@ -460,21 +458,21 @@ Public Module Turbidity
                         If l > 2 And l < 357 And m > 2 And m < 177 Then
                             'interpolate with neighbouring squares if they contain sufficient data -- otherwise let zero AOT stand
                             'interpolate using 3 rows of 3 grid points
-                            ague1 = (aod_array_breakpoint((l - 1) - 1) + aod_array_breakpoint(l - 1) + aod_array_breakpoint((l - 1) + 1)) / 3
-                            adis = Math.Round(ague1 * fact, 3)
+                            row_mean = (aotarray((l - 1) - 1) + aotarray(l - 1) + aotarray((l - 1) + 1)) / 3
+                            corr1 = Math.Round(row_mean * fact, 3)
 
                             ' m rises with latitude, so this is the row to the south, and only its
                             ' two side neighbours are averaged. These reads overwrite the buffer
                             ' that held row m.
-                            FileGet(i, aod_array_breakpoint, m + (r * 180) - 1)
-                            ague1 = (aod_array_breakpoint((l - 1) - 1) + aod_array_breakpoint((l - 1) + 1)) / 2
-                            dchs = Math.Round(ague1 * fact, 3)
-                            FileGet(i, aod_array_breakpoint, m + (r * 180) + 1)
-                            ague1 = (aod_array_breakpoint((l - 1) - 1) + aod_array_breakpoint(l - 1) + aod_array_breakpoint((l - 1) + 1)) / 3
-                            ajeh = Math.Round(ague1 * fact, 3)
+                            FileGet(i, aotarray, m + (r * 180) - 1)
+                            row_mean = (aotarray((l - 1) - 1) + aotarray((l - 1) + 1)) / 2
+                            corr2 = Math.Round(row_mean * fact, 3)
+                            FileGet(i, aotarray, m + (r * 180) + 1)
+                            row_mean = (aotarray((l - 1) - 1) + aotarray(l - 1) + aotarray((l - 1) + 1)) / 3
+                            corr3 = Math.Round(row_mean * fact, 3)
                             ' The result is the mean of the three row means, each already scaled
                             ' by fact.
-                            aoti(r) = (adis + dchs + ajeh) / 3
+                            aoti(r) = (corr1 + corr2 + corr3) / 3
                             If aoti(r) <= 0.005 Then aoti(r) = 0.005
                         End If
                     End If
@@ -483,24 +481,24 @@ Public Module Turbidity
                 aotxx /= 12
                 aoti(r) = aotxx
             Else
-                FileGet(i, aod_array_breakpoint, m + (month * 180))
+                FileGet(i, aotarray, m + (month * 180))
 
-                aod_value = Math.Round(aod_array_breakpoint(l - 1) * fact, 3)
+                aod_value = Math.Round(aotarray(l - 1) * fact, 3)
 
                 If aod_value = 0 Then
                     If l > 2 And l < 357 And m > 2 And m < 177 Then
                         'interpolate with neighbouring squares if they contain sufficient data -- otherwise let zero AOT stand
                         'interpolate using 3 rows of 3 grid points
-                        ague1 = (aod_array_breakpoint((l - 1) - 1) + aod_array_breakpoint(l - 1) + aod_array_breakpoint((l - 1) + 1)) / 3
-                        adis = Math.Round(ague1 * fact, 3)
+                        row_mean = (aotarray((l - 1) - 1) + aotarray(l - 1) + aotarray((l - 1) + 1)) / 3
+                        corr1 = Math.Round(row_mean * fact, 3)
 
-                        FileGet(i, aod_array_breakpoint, m + (month * 180) - 1)
-                        ague1 = (aod_array_breakpoint((l - 1) - 1) + aod_array_breakpoint((l - 1) + 1)) / 2
-                        dchs = Math.Round(ague1 * fact, 3)
-                        FileGet(i, aod_array_breakpoint, m + (month * 180) + 1)
-                        ague1 = (aod_array_breakpoint((l - 1) - 1) + aod_array_breakpoint(l - 1) + aod_array_breakpoint((l - 1) + 1)) / 3
-                        ajeh = Math.Round(ague1 * fact, 3)
-                        aod_value = (adis + dchs + ajeh) / 3
+                        FileGet(i, aotarray, m + (month * 180) - 1)
+                        row_mean = (aotarray((l - 1) - 1) + aotarray((l - 1) + 1)) / 2
+                        corr2 = Math.Round(row_mean * fact, 3)
+                        FileGet(i, aotarray, m + (month * 180) + 1)
+                        row_mean = (aotarray((l - 1) - 1) + aotarray(l - 1) + aotarray((l - 1) + 1)) / 3
+                        corr3 = Math.Round(row_mean * fact, 3)
+                        aod_value = (corr1 + corr2 + corr3) / 3
                     End If
                 End If
 
@@ -580,27 +578,23 @@ Public Module Turbidity
     ''' With no declared return type the result is an Object holding an integer height or -999.
     ''' </summary>
     Public Function get_xml_online_altitude(ByVal lat As Single, ByVal lon As Single)
-        Dim Ko As String
-
         Dim lat_s, lon_s As String
-        Dim i As Integer
 
-        Ko = KoTrm(lat, 3) & "," & KoTrm(lon, 3)
         lat_s = KoTrm(lat, 3)
         lon_s = KoTrm(lon, 3)
 
 
-        Dim online_altitude_element As String
+        Dim url As String
         Dim online_altitude_value As String
 
-        online_altitude_element = data_service_url & "?key=YOUR_API_KEY&source=turbidity&service=meteonorm&action=legacyhorizon&lat=" & lat_s & "&lon=" & lon_s
+        url = data_service_url & "?key=YOUR_API_KEY&source=turbidity&service=meteonorm&action=legacyhorizon&lat=" & lat_s & "&lon=" & lon_s
         Dim coverage_value As String
         ' -999 is returned on any failure, on an empty value, or when coverage is "no".
         get_xml_online_altitude = -999
         Dim reader As System.Xml.XmlTextReader = Nothing
 
         Try
-            reader = New System.Xml.XmlTextReader(online_altitude_element)
+            reader = New System.Xml.XmlTextReader(url)
             reader.DtdProcessing = Xml.DtdProcessing.Ignore
             reader.WhitespaceHandling = Xml.WhitespaceHandling.Significant
             While reader.Read()
@@ -644,14 +638,14 @@ Public Module Turbidity
         Dim s_status As String
         s_status = ""
 
-        Dim online_altitude_element As String
-        online_altitude_element = data_service_url & "?key=" & keyX & "&service=meteonorm&action=altitude&lat=" & lat_s & "&lon=" & lon_s & "&format=xml"
+        Dim url As String
+        url = data_service_url & "?key=" & keyX & "&service=meteonorm&action=altitude&lat=" & lat_s & "&lon=" & lon_s & "&format=xml"
         ' The String result is "-999" when no non-empty status is found.
         active_key = -999
         Dim reader As System.Xml.XmlTextReader = Nothing
 
         Try
-            reader = New System.Xml.XmlTextReader(online_altitude_element)
+            reader = New System.Xml.XmlTextReader(url)
             reader.DtdProcessing = Xml.DtdProcessing.Ignore
             reader.WhitespaceHandling = Xml.WhitespaceHandling.Significant
             ' Reading stops once a non-empty status element has been read.

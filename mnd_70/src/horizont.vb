@@ -486,7 +486,7 @@ Err_Handler:
         Try
 
             maxelmax = 0
-            Dim xs, ys, messdistn, posaussch, minxm, maxxm, minyn, maxyn, k, furj, furi, furk, Ndgrad, i, j As Short
+            Dim xs, ys, messdistn, posaussch, minxm, maxxm, minyn, maxyn, k, furj, furi, Ndgrad, i, j As Short
             Dim winkel, rmax, Hmx, lon, lat, dtm_1, ddk, dgrad As Single
             Dim filename1 As String = ""
 
@@ -548,7 +548,6 @@ Err_Handler:
                     ' Record numbers start at 1, so row furj is record furj + 1.
                     FileOpen(nf, datadir & filename1 & ".rdm", OpenMode.Random, OpenAccess.Read, OpenShare.Shared, nx1 * 2)
 
-                    furk = -1
                     For furj = minyn To maxyn - 1
 
                         If furj > 0 Then
@@ -619,7 +618,7 @@ Err_Handler:
                     For j = 1 To posaussch - 1
                         xs = System.Math.Round(j * System.Math.Sin(dgrad) + posx)
                         ys = System.Math.Round(j * System.Math.Cos(dgrad) + posaussch)
-                        ddk = 92.6 * System.Math.Sqrt((xs - posx) ^ 2 + (ys - 300) ^ 2)
+                        ddk = 92.6 * System.Math.Sqrt((xs - posx) ^ 2 + (ys - posaussch) ^ 2)
                         If xs < 0 Then xs = 0
                         If xs <= maxxm - minxm - 1 Then
                             If ys <= maxyn - minyn - 1 Then
@@ -758,8 +757,8 @@ Err_Handler:
                         ' Direction i is written as azimuth i − 180. Points equal to both
                         ' neighbours are omitted because HoriChoose restores them by linear
                         ' interpolation.
-                        For i = 0 To 359
-                            If i > 0 And i < 359 Then
+                        For i = 0 To Ndgrad - 1
+                            If i > 0 And i < Ndgrad - 1 Then
                                 If Not (Hindrnis(i - 1) = Hindrnis(i) And Hindrnis(i) = Hindrnis(i + 1)) Then PrintLine(nf, i - 180, Hindrnis(i))
                             Else
                                 PrintLine(nf, i - 180, Hindrnis(i))
@@ -941,7 +940,6 @@ Err_Handler:
         Dim altitude1(360), azimut1(360) As Short
 
         ' The service is asked only when no local tile exists.
-        Dim koordinaten As String = KoTrm(latitude, 3) & "," & KoTrm(longitude, 3)
         Dim url As String = horizon_service_url & "?key=YOUR_API_KEY&source=turbidity&service=meteonorm&action=legacyhorizon&lat=" & KoTrm(latitude, 3) & "&lon=" & KoTrm(longitude, 3)
 
         coverage_yn = "no"

@@ -346,9 +346,7 @@ Module math_functions
         values(28) = 1.106
         values(29) = 1.105
 
-        gwx = 1 + Int((X - 1) * 10) - 1
         wfrac = ((X - 1) * 10) - Int((X - 1) * 10)
-        gwx = 1 + Int((X - 1) * 10) - 1
         ' gwx indexes a table of X from 1.0 to 3.9 in steps of 0.1. For X 1.25, gwx 2 and wfrac
         ' 0.5 give 1.073.
         gwx = Int((X - 1) * 10)
