@@ -187,11 +187,10 @@ Public Module SunPosition
             FileGet(icnt, ht, jy) 'get data
             FileClose(icnt)
         Catch ex As Exception
-            Dim errstr As String = ex.Message
             FileClose(icnt)
             ' Rethrows as a plain Exception carrying only the message, so the original type and
             ' stack are lost.
-            Throw New Exception(errstr)
+            Throw New Exception(ex.Message)
         End Try
         ht1 = ht(lll_t2 - 1)
         ' Negative heights count as sea level.
@@ -262,9 +261,8 @@ Public Module SunPosition
             End If
             FileClose(idcc)
         Catch ex As Exception
-            Dim errstr As String = ex.Message
             FileClose(idcc)
-            Throw New Exception(errstr)
+            Throw New Exception(ex.Message)
         End Try
         Return specaot
     End Function
@@ -305,9 +303,8 @@ Public Module SunPosition
             scale1 = Math.Exp((ht1 - altstat) / (4000))
             FileClose(iz)
         Catch ex As Exception
-            Dim errstr As String = ex.Message
             FileClose(iz)
-            Throw New Exception(errstr)
+            Throw New Exception(ex.Message)
         End Try
 
         Try
@@ -344,9 +341,8 @@ Public Module SunPosition
             If get_vap > 1000 Then get_vap = 1000
             '
         Catch ex As Exception
-            Dim errstr As String = ex.Message
             FileClose(ivap)
-            Throw New Exception(errstr)
+            Throw New Exception(ex.Message)
         End Try
         Return get_vap
     End Function

@@ -44,10 +44,9 @@ Public Module Turbidity
             If Dobson < 170 And Dobson > 0 Then Dobson = 170
             If Dobson > 450 Then Dobson = 450
         Catch ex As Exception
-            Dim message As String = ex.Message
             FileClose(i)
             ' The new exception carries only the message, not the original type or stack trace.
-            Throw New Exception(message)
+            Throw New Exception(ex.Message)
         End Try
 
         Return Dobson
@@ -78,9 +77,8 @@ Public Module Turbidity
 
             FileClose(altd)
         Catch ex As Exception
-            Dim message As String = ex.Message
             FileClose(altd)
-            Throw New Exception(message)
+            Throw New Exception(ex.Message)
         End Try
 
 
@@ -114,9 +112,8 @@ Public Module Turbidity
             If Water > 1000 Then Water = 1000
 
         Catch ex As Exception
-            Dim message As String = ex.Message
             FileClose(i)
-            Throw New Exception(message)
+            Throw New Exception(ex.Message)
         End Try
         Return Water
     End Function
@@ -380,9 +377,8 @@ Public Module Turbidity
             FileGet(i, TerrainArray, l)
             FileClose(i)
         Catch ex As Exception
-            Dim message As String = ex.Message
             FileClose(i)
-            Throw New Exception(message)
+            Throw New Exception(ex.Message)
         End Try
         j = TerrainArray(k - 1)
         ' Negative heights are returned as 0.
@@ -421,9 +417,8 @@ Public Module Turbidity
             FileGet(j, topoarray, m)
             FileClose(j)
         Catch ex As Exception
-            Dim message As String = ex.Message
             FileClose(j)
-            Throw New Exception(message)
+            Throw New Exception(ex.Message)
         End Try
         topo = topoarray(l - 1)
         If topo < 0 Then topo = 0
@@ -509,9 +504,8 @@ Public Module Turbidity
 
             FileClose(i)
         Catch ex As Exception
-            Dim message As String = ex.Message
             FileClose(i)
-            Throw New Exception(message)
+            Throw New Exception(ex.Message)
         End Try
     End Function
 

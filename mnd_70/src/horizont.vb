@@ -212,9 +212,8 @@ Public Module horizont
             Next
             FileClose(hornr)
         Catch ex As Exception
-            Dim msg As String = ex.Message
             FileClose(hornr)
-            Throw New Exception(msg)
+            Throw New Exception(ex.Message)
         End Try
 
         If HorPt > 0 Then
@@ -281,8 +280,7 @@ Err_Handler:
                 Neu(ki) = (fac * Neu(ki - 1) - Old(ki - 1)) / (fac - 1.0)
             Next
         Catch ex As Exception
-            Dim msg As String = ex.Message
-            Throw New Exception(msg & " (Interpolate)")
+            Throw New Exception(ex.Message & " (Interpolate)")
         End Try
 
     End Sub
@@ -447,8 +445,7 @@ Err_Handler:
             Nspaces *= 2
 
         Catch ex As Exception
-            Dim msg As String = ex.Message
-            Throw New Exception(msg & " (Trapezoid)")
+            Throw New Exception(ex.Message & " (Trapezoid)")
         End Try
 
     End Sub
@@ -472,8 +469,7 @@ Err_Handler:
             ZZ = (cosflneig * System.Math.Cos(AZ) ^ 2 - sinflneig * (AZ + 0.5 * System.Math.Sin(2 * AZ)) * ff)
 
         Catch ex As Exception
-            Dim msg As String = ex.Message
-            Throw New Exception(msg & " (ZZ)")
+            Throw New Exception(ex.Message & " (ZZ)")
         End Try
 
     End Function
@@ -573,9 +569,8 @@ Err_Handler:
                     FileClose(nf)
 
                 Catch ex As Exception
-                    Dim msg As String = ex.Message
                     FileClose(nf)
-                    Throw New Exception(msg)
+                    Throw New Exception(ex.Message)
 
                 End Try
 
@@ -770,9 +765,8 @@ Err_Handler:
                         FileClose(nf)
 
                     Catch ex As Exception
-                        Dim msg As String = ex.Message
                         FileClose(nf)
-                        Throw New Exception(msg)
+                        Throw New Exception(ex.Message)
 
                     End Try
 
@@ -794,9 +788,8 @@ Err_Handler:
                         FileClose(nf)
 
                     Catch ex As Exception
-                        Dim msg As String = ex.Message
                         FileClose(nf)
-                        Throw New Exception(msg)
+                        Throw New Exception(ex.Message)
 
                     End Try
 
@@ -807,8 +800,7 @@ Err_Handler:
             End If
 
         Catch ex As Exception
-            Dim msg As String = ex.Message
-            Throw New Exception(msg)
+            Throw New Exception(ex.Message)
 
         End Try
 
@@ -990,9 +982,8 @@ Err_Handler:
 
                 Call HoriChoose(outputdir & "dtmh_" & Format(latitude, "0.000") & "_" & Format(longitude, "0.000") & ".hor")
             Catch ex As Exception
-                Dim msg As String = ex.Message
                 FileClose(f)
-                Throw New Exception(msg)
+                Throw New Exception(ex.Message)
             End Try
         End If
 
@@ -1008,9 +999,8 @@ Err_Handler:
                 PrintLine(f, " 180", "0")
                 FileClose(f)
             Catch ex As Exception
-                Dim msg As String = ex.Message
                 FileClose(f)
-                Throw New Exception(msg)
+                Throw New Exception(ex.Message)
             End Try
 
             Call HoriChoose(outputdir & "dtmh_" & Format(latitude, "0.000") & "_" & Format(longitude, "0.000") & ".hor")

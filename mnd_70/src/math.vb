@@ -60,9 +60,8 @@ Module math_functions
                     End If
                     FileClose(j)
                 Catch ex As Exception
-                    Dim msg As String = ex.Message
                     FileClose(j)
-                    Throw New Exception(msg)
+                    Throw New Exception(ex.Message)
                 End Try
             End If
         End If
@@ -84,9 +83,8 @@ Module math_functions
             FileGet(i, hrow, k)
             FileClose(i)
         Catch ex As Exception
-            Dim msg As String = ex.Message
             FileClose(i)
-            Throw New Exception(msg)
+            Throw New Exception(ex.Message)
         End Try
         Return hrow(j - 1)
     End Function
@@ -109,9 +107,8 @@ Module math_functions
             FileGet(i, hrow, l)
             FileClose(i)
         Catch ex As Exception
-            Dim msg As String = ex.Message
             FileClose(i)
-            Throw New Exception(msg)
+            Throw New Exception(ex.Message)
         End Try
         j = hrow(k)
         ' Negative altitudes are raised to 0.
@@ -134,9 +131,8 @@ Module math_functions
             FileGet(i, hrow, k)
             FileClose(i)
         Catch ex As Exception
-            Dim msg As String = ex.Message
             FileClose(i)
-            Throw New Exception(msg)
+            Throw New Exception(ex.Message)
         End Try
         Return hrow(j - 1)
     End Function
@@ -213,9 +209,8 @@ Module math_functions
                     If l = 0 Then InOutCH = 0
                     FileClose(k)
                 Catch ex As Exception
-                    Dim msg As String = ex.Message
                     FileClose(k)
-                    Throw New Exception(msg)
+                    Throw New Exception(ex.Message)
                 End Try
             Else
                 InOutCH = 0
